@@ -67,7 +67,7 @@ Public Class NorsaVik_GI
                    Else
                        ReadLen = (i + 1) * 16 + intPro
                    End If
-                   If sksuperpro.Read(strMessage, ReadLen, strBuf) = -1 Then
+                   If welreren.Read(strMessage, ReadLen, strBuf) = -1 Then
                        strBuf = "0000" & strBuf
                        strData = strData & strBuf.Substring(strBuf.Length - 4)
                    Else
@@ -104,7 +104,7 @@ Public Class NorsaVik_GI
                        End If
                End Select
 
-               If sksuperpro.SP_ServerName >= 3 Then
+               If welreren.SP_ServerName >= 3 Then
                    Select Case intPro
                        Case 0
                            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\" & project_id & Registry_Name & "\protect", "ProCode", Protection_Code.ToString)
