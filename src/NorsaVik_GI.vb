@@ -15,7 +15,7 @@ Public Class NorsaVik_GI
        Public Property Protection_Mode As Short
        Public Property Protection_Use_Same As Short
        Public Property Protection_Use_Rights As Boolean
-       Public Property Protection_FilePath As String = Me.GetType.Assembly.Location
+       Public Property Protection_FilePath As String = System.IO.Path.GetDirectoryName(Me.GetType.Assembly.Location)
 
        Public Property User_Code As Integer
        Public Property User_Name As String
@@ -259,17 +259,17 @@ Public Class NorsaVik_GI
                        FileOpen(fn2, strNewNam, OpenMode.Binary, OpenAccess.Write)
 
                        FileGet(fn1, Pro, 1)
-                       Do Until EOF(fn1)
+                       Do
                            If Pro.Usr_Key = Protection_Code Then
                                FilePut(fn2, Pro)
                                Exit Do
                            End If
+                           If EOF(fn1) Then
+                               strMessage = "対象シリアル番号[" & Protection_Code.ToString("000000") & "]がありません。"
+                               Exit Do
+                           End If
                            FileGet(fn1, Pro)
                        Loop
-
-                       If EOF(fn1) Then
-                           strMessage = "対象シリアル番号[" & Protection_Code.ToString("000000") & "]がありません。"
-                       End If
                        FileClose(fn2)
                    End If
                    FileClose(fn1)
